@@ -17,6 +17,9 @@ Public Class Progress_Bar_Window
     Public Sub incrementValue()
         Me.pbProgress.PerformStep()
         Me.Refresh()
+        For Each child As Control In Me.Controls
+            child.Refresh()
+        Next
     End Sub
 
 End Class
