@@ -429,6 +429,7 @@ Public Class xUSBProtocol
             txBuffer(0) = xUSBProtocol.UsbCommand_EasyScale.easyScaleWrite166Kbps
         Else
             'we shouldn't get here
+            mUsbHidInUse = False
             Return Status.unsupportedFeature
         End If
 
@@ -532,6 +533,7 @@ Public Class xUSBProtocol
             txBuffer(0) = xUSBProtocol.UsbCommand_EasyScale.easyScaleWrite166Kbps
         Else
             'we shouldn't get here
+            mUsbHidInUse = False
             Return Status.unsupportedFeature
         End If
 
@@ -1182,8 +1184,7 @@ Public Class xUSBProtocol
     '   see header file.
     '-------------------------------------------------------------------------------
     Public Sub codeToString(ByVal code As Status, ByRef str As String)
-        ' Codes error_2..error_34 and receiveTimeout have no case here and come out as "Unknown
-        ' Code".
+        ' Codes error_2..error_34 have no case here and come out as "Unknown Code".
         Select Case (code)
             Case Status.success
                 str = "Success"
@@ -1208,6 +1209,9 @@ Public Class xUSBProtocol
 
             Case Status.unsupportedFeature
                 str = "Unsupported Feature"
+
+            Case Status.receiveTimeout
+                str = "Receive Timeout"
 
             Case Else
                 str = "Unknown Code"
@@ -1548,6 +1552,9 @@ Public Class xUSBProtocol
         Dim bytesLeft As Integer
 
         writeStatus = CType(validateImage(ImageData), xUSBProtocol.Status)
+        If (writeStatus <> xUSBProtocol.Status.success) Then
+            Return EEPROM_Status.generalFailure
+        End If
 
         ' The bus is set to 100 kHz before any packet is written; the status returned by
         ' setBusSpeed is not acted on here.
