@@ -4,13 +4,13 @@ Public Class AdapterTests
     <Fact>
     Public Sub PullUps()
         Assert.Equal(xUSB.Status.success, Usb.setPullUps(xUSB.ResistorValue.ohm22k, xUSB.ResistorValue.ohm1k, xUSB.ResistorValue.ohm668))
-        Assert.Equal(New Byte() {&H1A, 1, 2, 3}, Adapter.LastReport.Skip(1).Take(4))
+        Assert.Equal(New Byte() {&H1A, 1, 2, 3}, SentBytes(0, 3))
     End Sub
 
     <Fact>
     Public Sub BusSpeed()
         Assert.Equal(xUSB.Status.success, Usb.setBusSpeed(xUSB.BusSpeed.speed400KHz))
-        Assert.Equal(New Byte() {&H1B, 1}, Adapter.LastReport.Skip(1).Take(2))
+        Assert.Equal(New Byte() {&H1B, 1}, SentBytes(0, 1))
         Assert.Equal(xUSB.Status.success, Usb.setBusSpeed(xUSB.BusSpeed.speed100KHz))
         Assert.Equal(0, Sent(1))
     End Sub

@@ -10,13 +10,13 @@ Public Class EasyScaleTests
             Dim ack As Boolean = False
             Assert.Equal(xUSB.Status.success, Usb.easyScale_WriteByteToRegister(&H72, &H15, speed, ack))
             Assert.True(ack)
-            Assert.Equal(New Byte() {codes(speed), 1, &H72, &H15}, Adapter.LastReport.Skip(1).Take(4))
+            Assert.Equal(New Byte() {codes(speed), 1, &H72, &H15}, SentBytes(0, 3))
 
             ack = False
             Dim lineHigh As Boolean = speed Mod 2 = 0
             Assert.Equal(xUSB.Status.success, Usb.easyScale_WriteByteToRegister_V2(&H72, &H15, speed, Not lineHigh, lineHigh, ack))
             Assert.True(ack)
-            Assert.Equal(New Byte() {codes(speed), 1, If(lineHigh, 0, 1), If(lineHigh, 1, 0), &H72, &H15}, Adapter.LastReport.Skip(1).Take(6))
+            Assert.Equal(New Byte() {codes(speed), 1, If(lineHigh, 0, 1), If(lineHigh, 1, 0), &H72, &H15}, SentBytes(0, 5))
         Next
     End Sub
 
@@ -33,9 +33,9 @@ Public Class EasyScaleTests
     <Fact>
     Public Sub ModePinAndPreLogic()
         Assert.Equal(xUSB.Status.success, Usb.easyScale_ChangeModePin(True))
-        Assert.Equal(New Byte() {5, 1}, Adapter.LastReport.Skip(1).Take(2))
+        Assert.Equal(New Byte() {5, 1}, SentBytes(0, 1))
         Assert.Equal(xUSB.Status.success, Usb.easyScale_ChangeModePin(False))
-        Assert.Equal(New Byte() {5, 0}, Adapter.LastReport.Skip(1).Take(2))
+        Assert.Equal(New Byte() {5, 0}, SentBytes(0, 1))
         Assert.Equal(xUSB.Status.success, Usb.easyScale_Write6116xPreLogic())
         Assert.Equal(6, Sent(0))
     End Sub

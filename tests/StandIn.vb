@@ -75,4 +75,9 @@ Public MustInherit Class OnStandIn
     Protected Function Sent(ByVal index As Integer) As Byte
         Return Adapter.LastReport(index + 1)
     End Function
+
+    ''' <summary>Bytes first to last of the last command that reached the adapter.</summary>
+    Protected Function SentBytes(ByVal first As Integer, ByVal last As Integer) As Byte()
+        Return Adapter.LastReport.Skip(first + 1).Take(last - first + 1).ToArray()
+    End Function
 End Class

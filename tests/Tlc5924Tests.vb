@@ -6,11 +6,6 @@ Public Class Tlc5924Tests
     Private ReadOnly EnableA() As Byte = {&HA1, &HA2}
     Private ReadOnly EnableB() As Byte = {&HB1, &HB2}
 
-    ' Report bytes first to last of the last command, from its code on.
-    Private Function SentBytes(ByVal first As Integer, ByVal last As Integer) As Byte()
-        Return Adapter.LastReport.Skip(first + 1).Take(last - first + 1).ToArray()
-    End Function
-
     <Fact>
     Public Sub FramesGoOutInTheirLayout()
         Assert.Equal(xUSB.Status.success, Usb.TLC5924_WriteFrameEnableAndDotCorrection(EnableA, DotA))
