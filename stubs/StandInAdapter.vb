@@ -14,7 +14,7 @@ Public Class StandInAdapter
     Private Const Failure As Byte = 1
 
     Public ReadOnly Eeprom(&H1FFF) As Byte
-    Public ReadOnly Slaves As New Dictionary(Of Integer, Byte())
+    Private ReadOnly mSlaves As New Dictionary(Of Integer, Byte())
     ''' <summary>The last output report that reached the adapter, report id first.</summary>
     Public LastReport() As Byte
     Private ReadOnly mVersion() As Byte
@@ -25,7 +25,7 @@ Public Class StandInAdapter
 
     ''' <summary>Puts an I2C slave with 256 registers at the 7-bit address.</summary>
     Public Sub AddSlave(ByVal address As Integer)
-        Slaves(address) = New Byte(255) {}
+        mSlaves(address) = New Byte(255) {}
     End Sub
 
     ''' <summary>
@@ -57,7 +57,7 @@ Public Class StandInAdapter
     ' Write |14|addr*2|register|count|data|, read |15|addr*2|register|addr*2+1|count|.
     Private Function I2cTransfer(ByVal report() As Byte, ByVal answerReport() As Byte) As Byte
         Dim registers() As Byte = Nothing
-        If Not Slaves.TryGetValue(report(2) >> 1, registers) Then
+        If Not mSlaves.TryGetValue(report(2) >> 1, registers) Then
             Return Nak
         End If
         Dim register As Integer = report(3)

@@ -1,5 +1,3 @@
-Imports System.Threading
-
 ''' <summary>
 ''' Puts the adapter's stand-in into UsbHid's device list, as the program would find a real adapter,
 ''' and answers the dialogs that the library shows, from another thread, as a user would.
@@ -71,7 +69,7 @@ Public MustInherit Class OnStandIn
         Assert.Equal(xUSB.Status.success, Usb.register())
     End Sub
 
-    ''' <summary>Byte index of the last command that reached the adapter (after the report id).</summary>
+    ''' <summary>Byte number index of the last command that reached the adapter.</summary>
     Protected Function Sent(ByVal index As Integer) As Byte
         Return Adapter.LastReport(index + 1)
     End Function
