@@ -25,12 +25,12 @@ Public Class UsbHid
     End Function
 
     ''' <summary>
-    ''' Writes the report id and the first length - 1 bytes of outBuffer as one output report, and
+    ''' Writes the report id and the first length bytes of outBuffer as one output report, and
     ''' starts reading the answer into inBuffer (its report id dropped). Globals.dataRxDone is set
     ''' once inBuffer holds the answer; with no adapter, or a write that fails, it is never set.
     ''' </summary>
     Public Sub ExchangeInputAndOutputReports(ByVal outBuffer() As Byte, ByVal length As Integer, ByVal inBuffer() As Byte, ByVal reportId As Integer)
-        Dim report(length - 1) As Byte
+        Dim report(length) As Byte
 
         Try
             If mStream Is Nothing Then
@@ -43,14 +43,14 @@ Public Class UsbHid
             End If
 
             report(0) = CByte(reportId)
-            Array.Copy(outBuffer, 0, report, 1, length - 1)
+            Array.Copy(outBuffer, 0, report, 1, length)
             mInBuffer = inBuffer
             mStream.Write(report)
 
             ' A read left waiting by an exchange that timed out takes this answer instead.
             If Not mReadPending Then
                 mReadPending = True
-                Dim answer(length - 1) As Byte
+                Dim answer(length) As Byte
                 mStream.BeginRead(answer, 0, answer.Length, AddressOf ReadDone, answer)
             End If
         Catch ex As Exception

@@ -8,7 +8,7 @@
 Public Class StandInAdapter
     Inherits HidDevice
 
-    Public Const ReportLength As Integer = 65
+    Public Const ReportLength As Integer = 66
     ''' <summary>The status an I2C slave that does not answer comes back with.</summary>
     Public Const Nak As Byte = 2
     Private Const Failure As Byte = 1

@@ -7,11 +7,11 @@ Public Class I2cTests
 
     <Fact>
     Public Sub BlockWriteThenRead()
-        Dim written() As Byte = {&H11, &H22, &H33}
-        Assert.Equal(xUSB.Status.success, Usb.i2cWrite(&H50, &H10, 3, written))
+        Dim written() As Byte = Enumerable.Range(1, 61).Select(Function(i) CByte(i)).ToArray()
+        Assert.Equal(xUSB.Status.success, Usb.i2cWrite(&H50, &H10, 61, written))
         Assert.Equal(&HA0, Sent(1))
-        Dim read(2) As Byte
-        Assert.Equal(xUSB.Status.success, Usb.i2cRead(&H50, &H10, 3, read))
+        Dim read(60) As Byte
+        Assert.Equal(xUSB.Status.success, Usb.i2cRead(&H50, &H10, 61, read))
         Assert.Equal(written, read)
         Assert.Equal(&HA0, Sent(1))
         Assert.Equal(&HA1, Sent(3))
