@@ -10,10 +10,25 @@ Public Class xUSBProtocol
     Private mPecEnabled As Boolean
     ''' <summary>
     ''' Busy flag for the single exchange in flight. Every command waits for it to clear, sets it,
-    ''' and then clears it again before each of its returns. A return path that skips the clear
-    ''' leaves every later command spinning in its wait loop with no timeout.
+    ''' and then clears it again before each of its returns. Setting it waits until it is clear and
+    ''' takes it in one atomic step, so two threads that both saw it clear cannot both go on. A
+    ''' return path that skips the clear leaves every later command spinning with no timeout.
     ''' </summary>
-    Private mUsbHidInUse As Boolean
+    Private Property mUsbHidInUse As Boolean
+        Get
+            Return mUsbHidBusy <> 0
+        End Get
+        Set(ByVal value As Boolean)
+            If value Then
+                While Interlocked.CompareExchange(mUsbHidBusy, 1, 0) <> 0
+                    Thread.Sleep(0)
+                End While
+            Else
+                mUsbHidBusy = 0
+            End If
+        End Set
+    End Property
+    Private mUsbHidBusy As Integer
     Private mRetries As Integer
     Private mDebugCapture As Boolean
     Private mDebugFile As System.IO.StreamWriter
@@ -2035,12 +2050,13 @@ Public Class xUSBProtocol
 
         ''' <summary>
         ''' Builds the same packet as TLC5924_WriteDualFrameEnableAndDotCorrection but returns no
-        ''' status. The busy flag is cleared at the end whatever the outcome.
+        ''' status. With no adapter attached it returns at once; otherwise the busy flag is cleared
+        ''' once, on whichever path returns, whatever the outcome.
         ''' </summary>
         Public Sub TLC5924_Dual_Frame_Write()
 
             If Not xUSBhandle._IsBridgeAttached Then
-                GoTo Waiting
+                Exit Sub
             End If
 
             'wait until the usbHID is availible
@@ -2072,14 +2088,17 @@ Waiting:
 
             If Not (xUSBhandle.sendAndReceive(txBuffer)) Then
                 xUSBhandle.mUsbHidInUse = False
+                Exit Sub
             End If
 
             If Not (Globals.rxBuffer(0) = UsbCommand_TLC5924.TLC5924_WriteDualFrameEnableAndDotCorrectionResponse) Then
                 xUSBhandle.mUsbHidInUse = False
+                Exit Sub
             End If
 
             If (Globals.rxBuffer(1) = Status.success) Then
                 xUSBhandle.mUsbHidInUse = False
+                Exit Sub
             End If
 
             xUSBhandle.mUsbHidInUse = False

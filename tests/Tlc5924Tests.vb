@@ -30,4 +30,23 @@ Public Class Tlc5924Tests
         Assert.Equal(New Byte() {8}.Concat(DotA).Concat(EnableA).Concat(DotB).Concat(EnableB), SentBytes(0, 32))
         Assert.Equal(xUSB.Status.success, Usb.TLC5294_SetLED_Banks(True, True))
     End Sub
+
+    <Fact>
+    Public Sub DualFrameWritersAndTheCallerTakeTurns()
+        Adapter.AddSlave(&H50)
+        Dim writer As New xUSB.TLC5924_DualFrame_Thread(Usb) With {
+            .DC_Data_A = DotA, .ENA_Data_A = EnableA, .DC_Data_B = DotB, .ENA_Data_B = EnableB}
+        Dim clock = Diagnostics.Stopwatch.StartNew()
+        While clock.ElapsedMilliseconds < 3000
+            Dim workers = Enumerable.Range(1, 6).Select(Function(i) New Threading.Thread(AddressOf writer.TLC5924_Dual_Frame_Write)).ToList()
+            workers.ForEach(Sub(worker) worker.Start())
+            For value As Byte = 1 To 5
+                Dim read As Byte
+                Assert.Equal(xUSB.Status.success, Usb.i2cWriteByteToRegister(&H50, 1, value))
+                Assert.Equal(xUSB.Status.success, Usb.i2cReadByteFromRegister(&H50, 1, read))
+                Assert.Equal(value, read)
+            Next
+            workers.ForEach(Sub(worker) Assert.True(worker.Join(10000)))
+        End While
+    End Sub
 End Class
