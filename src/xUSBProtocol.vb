@@ -2060,7 +2060,6 @@ Public Class xUSBProtocol
             End If
 
             'wait until the usbHID is availible
-Waiting:
             While (xUSBhandle.mUsbHidInUse)
                 Thread.Sleep(0)
             End While
