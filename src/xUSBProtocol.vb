@@ -1566,8 +1566,7 @@ Public Class xUSBProtocol
         Dim txData(32) As Byte
         Dim bytesLeft As Integer
 
-        writeStatus = CType(validateImage(ImageData), xUSBProtocol.Status)
-        If (writeStatus <> xUSBProtocol.Status.success) Then
+        If (validateImage(ImageData) <> EEPROM_Status.success) Then
             Return EEPROM_Status.generalFailure
         End If
 
@@ -1632,7 +1631,7 @@ Public Class xUSBProtocol
         Try
             If (ImageData.Length > &H2000) Then
                 MessageBox.Show("file too large", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, MessageBoxOptions.DefaultDesktopOnly)
-                Return CType(Status.invalidLength, EEPROM_Status)
+                Return EEPROM_Status.invalidLength
             End If
             Return EEPROM_Status.success
         Catch ex As Exception
