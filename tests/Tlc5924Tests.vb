@@ -24,7 +24,7 @@ Public Class Tlc5924Tests
     Public Sub DualFrameFromAWorkerThread()
         Dim writer As New xUSB.TLC5924_DualFrame_Thread(Usb) With {
             .DC_Data_A = DotA, .ENA_Data_A = EnableA, .DC_Data_B = DotB, .ENA_Data_B = EnableB}
-        Dim worker As New Threading.Thread(AddressOf writer.TLC5924_Dual_Frame_Write)
+        Dim worker As New Thread(AddressOf writer.TLC5924_Dual_Frame_Write)
         worker.Start()
         Assert.True(worker.Join(10000))
         Assert.Equal(New Byte() {8}.Concat(DotA).Concat(EnableA).Concat(DotB).Concat(EnableB), SentBytes(0, 32))
@@ -38,7 +38,7 @@ Public Class Tlc5924Tests
             .DC_Data_A = DotA, .ENA_Data_A = EnableA, .DC_Data_B = DotB, .ENA_Data_B = EnableB}
         Dim clock = Diagnostics.Stopwatch.StartNew()
         While clock.ElapsedMilliseconds < 3000
-            Dim workers = Enumerable.Range(1, 6).Select(Function(i) New Threading.Thread(AddressOf writer.TLC5924_Dual_Frame_Write)).ToList()
+            Dim workers = Enumerable.Range(1, 6).Select(Function(i) New Thread(AddressOf writer.TLC5924_Dual_Frame_Write)).ToList()
             workers.ForEach(Sub(worker) worker.Start())
             For value As Byte = 1 To 5
                 Dim read As Byte
